@@ -348,7 +348,7 @@ Public Class clSellado
                 Dim TotalPaginasIU As Integer
 
                 ' Cogemos el marcador
-                Dim OriginalBookmark As IList(Of Dictionary(Of String, Object)) = Pdf.SimpleBookmark.GetBookmark(pdfReader)
+                Dim OriginalBookmark As IList(Of INullValueDictionary(Of String, Object)) = Pdf.SimpleBookmark.GetBookmark(pdfReader)
 
                 Dim ExisteCI As Boolean
 
@@ -377,11 +377,11 @@ Public Class clSellado
                     'Importamos los marcadores del PDF original al nuevo pdf temporal
                     If Not OriginalBookmark Is Nothing Then
 
-                        Dim Mydic As New Dictionary(Of String, Object)
-                        Dim dic As New Dictionary(Of String, Object)
-                        Dim ExportDic As New List(Of Dictionary(Of String, Object))
+                        Dim Mydic As New NullValueDictionary(Of String, Object)
+                        Dim dic As New NullValueDictionary(Of String, Object)
+                        Dim ExportDic As New List(Of INullValueDictionary(Of String, Object))
                         For Each Mydic In OriginalBookmark
-                            dic = New Dictionary(Of String, Object)
+                            dic = New NullValueDictionary(Of String, Object)
                             For Each k In Mydic
                                 If k.Key.ToLower = "page" Then
                                     ' Page values are "number fit-type". Each top-level page
@@ -480,7 +480,7 @@ Public Class clSellado
 
                             End If
 
-                            Dim diccionario As New Dictionary(Of String, Object)
+                            Dim diccionario As New NullValueDictionary(Of String, Object)
                             'Creamos el elemento para incluir en los marcadores
                             diccionario.Add("Title", "INFORME DE VISADO")
                             diccionario.Add("Color", "0 0 0")
@@ -1028,7 +1028,7 @@ Public Class clSellado
     ''' the first token of its page in Pagina, so "12 Fit" gives 12. Entries passed on the way get
     ''' NumeroASumar added to their page. Any exception makes it return False.
     ''' </summary>
-    Public Shared Function BuscaPaginasNoSellables(ByRef Bookmark As IList(Of Dictionary(Of String, Object)), ByRef Pagina As Integer, ByVal NumeroASumar As Integer) As Boolean
+    Public Shared Function BuscaPaginasNoSellables(ByRef Bookmark As IList(Of INullValueDictionary(Of String, Object)), ByRef Pagina As Integer, ByVal NumeroASumar As Integer) As Boolean
 
         Dim i As Integer = 0
         Dim Encontrado As Boolean = False
@@ -1065,7 +1065,7 @@ Public Class clSellado
                     Exit For
 
                 Else
-                    Dim kid As IList(Of Dictionary(Of String, Object))
+                    Dim kid As IList(Of INullValueDictionary(Of String, Object))
 
                     Try
                         kid = dic("Kids")
@@ -1108,7 +1108,7 @@ Public Class clSellado
     ''' Adds NumeroASumar to the page of every bookmark, including those under Kids. Zero or a
     ''' negative value changes nothing.
     ''' </summary>
-    Public Shared Sub AumentaPaginasBookmark(ByRef Bookmark As IList(Of Dictionary(Of String, Object)), ByVal NumeroASumar As Integer)
+    Public Shared Sub AumentaPaginasBookmark(ByRef Bookmark As IList(Of INullValueDictionary(Of String, Object)), ByVal NumeroASumar As Integer)
 
         Dim i As Integer = 0
 
@@ -1129,7 +1129,7 @@ Public Class clSellado
                 Pg = ""
             End Try
 
-            Dim kid As IList(Of Dictionary(Of String, Object))
+            Dim kid As IList(Of INullValueDictionary(Of String, Object))
 
             Try
                 kid = dic("Kids")
@@ -1412,7 +1412,7 @@ Public Class clSellado
                 cb = Nothing
             Next
             'Datos meta datos del PDF
-            Dim Metadatos As New Dictionary(Of String, String)
+            Dim Metadatos As New NullValueDictionary(Of String, String)
             ' NumeroRegistro already carries the "Nº: " prefix, so the title reads "Registro Nº: "
             ' followed by the number.
             Metadatos.Add("Title", "Registro " + NumeroRegistro)
@@ -1432,10 +1432,10 @@ Public Class clSellado
     Public Shared Sub SellaFacturaRecibida(FicheroASellar As String, FicheroDestino As String, VBAdministrativo As String, FechaVBAdministrativo As DateTime, FirmadoPor As String, FechaFirma As DateTime, CodigoFactura As String, AvisolegalPieFirma As String, DireccionCoas As String)
         Try
 
-            ' unethicalreading is a static flag on PdfReader that lets PDFs whose permissions
+            ' AllowOpenWithFullPermissions is a static flag on PdfReader that lets PDFs whose permissions
             ' forbid changes be opened for stamping. Once set, it applies to every later PdfReader
             ' in the process, including those in the other methods of this class.
-            iTextSharp.text.pdf.PdfReader.unethicalreading = True
+            iTextSharp.text.pdf.PdfReader.AllowOpenWithFullPermissions = True
             Dim pdfReader As New Pdf.PdfReader(FicheroASellar)
             Dim totalPaginas = pdfReader.NumberOfPages
             Dim pdfStamper As New Pdf.PdfStamper(pdfReader, New FileStream(FicheroDestino, FileMode.Create))
@@ -1574,7 +1574,7 @@ Public Class clSellado
                 cb = Nothing
             Next
             'Datos meta datos del PDF
-            Dim Metadatos As New Dictionary(Of String, String)
+            Dim Metadatos As New NullValueDictionary(Of String, String)
             Metadatos.Add("Title", "Fra. Recibida " + CodigoFactura)
 
             pdfStamper.MoreInfo = Metadatos
@@ -1777,7 +1777,7 @@ Public Class clSellado
             Next
 
             'Datos meta datos del PDF
-            Dim Metadatos As New Dictionary(Of String, String)
+            Dim Metadatos As New NullValueDictionary(Of String, String)
             Metadatos.Add("Title", "Compulsa COEX " & NumeroCompulsa.ToString)
 
             'Estos datos no se usan: Están puestos para saber como inscribirlos
@@ -1798,9 +1798,9 @@ Public Class clSellado
             ' entry of AddressList is taken, which needs at least two addresses. Otherwise the
             ' first entry is taken.
             If nombrePC.IndexOf("Vista") > 0 Then
-                ipaddres = ipHostEntry.AddressList.Item(1).ToString
+                ipaddres = ipHostEntry.AddressList(1).ToString
             Else
-                ipaddres = ipHostEntry.AddressList.Item(0).ToString
+                ipaddres = ipHostEntry.AddressList(0).ToString
             End If
             Metadatos.Add("COMPULSA.IP", ipaddres)
             Metadatos.Add("COMPULSA.NOMBREEQUIPO", My.Computer.Name)
