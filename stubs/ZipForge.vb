@@ -1,9 +1,5 @@
 ' Stand-in for ComponentAce ZipForge, a commercial ZIP component that is not published in a
 ' registry. Only the members that clSellado calls, doing the work through System.IO.Compression.
-Imports System.IO
-Imports System.IO.Compression
-Imports System.Text.RegularExpressions
-Imports ComponentAce.Compression.Archiver
 
 Namespace ComponentAce.Compression.Archiver
     Public Class ArchiveItem
