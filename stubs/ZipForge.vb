@@ -15,9 +15,13 @@ Namespace ComponentAce.Compression.ZipForge
         Private Mascara As Regex
         Private Siguiente As Integer
 
-        'Abre el zip de FileName; FileMode.Create empieza uno vacio
+        'Abre el zip de FileName para leerlo; FileMode.Create empieza uno vacio
         Public Sub OpenArchive(Optional Modo As FileMode = FileMode.Open)
-            Archivo = New ZipArchive(New FileStream(FileName, Modo), If(Modo = FileMode.Create, ZipArchiveMode.Create, ZipArchiveMode.Update))
+            If Modo = FileMode.Create Then
+                Archivo = New ZipArchive(New FileStream(FileName, Modo), ZipArchiveMode.Create)
+            Else
+                Archivo = New ZipArchive(New FileStream(FileName, Modo, FileAccess.Read), ZipArchiveMode.Read)
+            End If
         End Sub
 
         Public Function FindFirst(Mascara As String, Item As ArchiveItem) As Boolean
