@@ -134,6 +134,15 @@ Public Class clSellado
 
                     Dim FicheroARevisar As String
                     Dim TotalPaginas As Integer
+                    ' The total in "PAG n/total" counts the pages kept in all the files: those
+                    ' before the "no sellables" marker, less those skipped for an original record.
+                    For Each Fichero As String In Ficheros
+                        Dim Lector As New Pdf.PdfReader(Fichero)
+                        Dim PaginaSinSello As Integer
+                        TotalPaginas += If(BuscaPaginasNoSellables(Pdf.SimpleBookmark.GetBookmark(Lector), PaginaSinSello, 0), PaginaSinSello - 1, Lector.NumberOfPages)
+                        If ds.NumeroExpedienteDocumentoOriginal <> "" Then TotalPaginas -= Math.Max(1, Int((ds.NumeroFirmantes - 1) / 3) + 1)
+                        Lector.Close()
+                    Next
                     For i As Integer = 0 To Ficheros.Length - 1
                         ' Each file is read and written at the same path. PaginaInicial carries
                         ' the running page count into the next call.
@@ -222,6 +231,7 @@ Public Class clSellado
 
             zFichero.CloseArchive()
         Catch ex As Exception
+            zFichero.CloseArchive()
             Throw New Exception(ex.Message, ex)
         End Try
     End Sub
@@ -323,13 +333,14 @@ Public Class clSellado
         ' Stamps every page into FicheroSellado. Optional report pages go in front, pages from the
         ' "no sellables" marker onward are dropped, and with an original record number the leading
         ' pages of the earlier copy are skipped first.
+        Dim pdfReader As Pdf.PdfReader = Nothing, pdfReaderIU As Pdf.PdfReader = Nothing, Salida As FileStream = Nothing, StrFicheroOriginal As Boolean
         Try
             Dim TotalPaginasFicherosCompulsados As Integer
 
             'Si el fichero a sellar es el mismo que el sellado, renombramos el fichero a sellar para poder trabajar con el
             EtiquetaEstado.Text = "Buscando páginas no sellables..."
             EtiquetaEstado.Refresh()
-            Dim StrFicheroOriginal As Boolean = (FicheroASellar = FicheroSellado)
+            StrFicheroOriginal = (FicheroASellar = FicheroSellado)
             If StrFicheroOriginal Then
                 ' Source and destination share a path here. The source is moved aside because the
                 ' stamper below opens FicheroSellado with FileMode.Create. The moved copy is
@@ -342,8 +353,8 @@ Public Class clSellado
             ' Type "99" skips all stamping, and the file is copied unchanged.
             If ds.TipoSello <> "99" Then    'Si no es comunicacion informal o compulsa
 
-                Dim pdfReader As New Pdf.PdfReader(FicheroASellar) 'Abrimos el pdf original
-                Dim pdfReaderIU As Pdf.PdfReader = Nothing 'Variable para coger el PDF con el informe urbanistico
+                pdfReader = New Pdf.PdfReader(FicheroASellar) 'Abrimos el pdf original
+                pdfReaderIU = Nothing 'Variable para coger el PDF con el informe urbanistico
 
                 Dim TotalPaginasIU As Integer
 
@@ -385,10 +396,10 @@ Public Class clSellado
                             For Each k In Mydic
                                 If k.Key.ToLower = "page" Then
                                     ' Page values are "number fit-type". Each top-level page
-                                    ' number drops by one and only the first two tokens are kept,
-                                    ' so "5 Fit" becomes "4 Fit". Entries under Kids are copied
-                                    ' unchanged.
-                                    Dim numero As Integer = Integer.Parse(k.Value.ToString.Split(" ")(0)) - 1
+                                    ' number drops by the pages skipped and only the first two
+                                    ' tokens are kept, so with one page skipped "5 Fit" becomes
+                                    ' "4 Fit". Entries under Kids are copied unchanged.
+                                    Dim numero As Integer = Integer.Parse(k.Value.ToString.Split(" ")(0)) - TotalPaginasFicherosCompulsados
                                     dic.Add(k.Key, numero.ToString + " " + k.Value.ToString.Split(" ")(1))
                                 Else
                                     dic.Add(k.Key, k.Value)
@@ -438,7 +449,8 @@ Public Class clSellado
                 ' Buscamos las paginas no sellables
                 OriginalBookmark = Pdf.SimpleBookmark.GetBookmark(pdfReader)
                 Dim PaginaSinSello As Integer
-                ExisteCI = BuscaPaginasNoSellables(OriginalBookmark, PaginaSinSello, TotalPaginasIU)
+                ' Bookmarks move by the report pages only where they are copied in front.
+                ExisteCI = BuscaPaginasNoSellables(OriginalBookmark, PaginaSinSello, If(PaginaInicial = 0, TotalPaginasIU, 0))
 
                 ' And binds tighter than Or, and Not applies to the comparison. This throws when a
                 ' marker was found on page 1 or earlier, leaving nothing to stamp, or when the
@@ -534,7 +546,8 @@ Public Class clSellado
 
                     ' From here on, pdfReader holds the final page set: report pages first, then
                     ' the kept pages.
-                    Dim pdfStamper As New Pdf.PdfStamper(pdfReader, New FileStream(FicheroSellado, FileMode.Create))
+                    Salida = New FileStream(FicheroSellado, FileMode.Create)
+                    Dim pdfStamper As New Pdf.PdfStamper(pdfReader, Salida)
                     Dim bf1 As BaseFont = BaseFont.CreateFont(Pdf.BaseFont.HELVETICA_BOLD, Pdf.BaseFont.CP1252, Pdf.BaseFont.NOT_EMBEDDED)
                     Dim bf2 As BaseFont = BaseFont.CreateFont(Pdf.BaseFont.HELVETICA, Pdf.BaseFont.CP1252, Pdf.BaseFont.NOT_EMBEDDED)
 
@@ -609,8 +622,8 @@ Public Class clSellado
                     Dim UsoMargen2 As Single
                     Dim EspacioMargen2 As Single
                     ' When the caller passes 0, the total in "PAG n/total" is this file's page
-                    ' count without the report. SellarDocumento passes its own TotalPaginas, which
-                    ' holds 0, for every file of a ZIP.
+                    ' count without the report. For a ZIP, SellarDocumento passes the pages kept in
+                    ' all its files.
                     If TotalPaginas = 0 Then TotalPaginas = PaginaFinal
 
                     For i As Integer = 1 To TotalPaginasIUyD
@@ -716,9 +729,9 @@ Public Class clSellado
                             Dim cb As Pdf.PdfContentByte = content
                             If InformeUrbanistico <> TiposInformeUrbanistico.SIN_INFORME Then
                                 ' The verification line goes on pages 1 up to the report's page
-                                ' count. In a single file these are the report pages copied in
-                                ' front.
-                                If Not i > pdfReaderIU.NumberOfPages Then
+                                ' count, only where the report pages are copied in front
+                                ' (PaginaInicial 0), not on the later files of a bundle.
+                                If Not i > pdfReaderIU.NumberOfPages And PaginaInicial = 0 Then
                                     cb.SaveState()
                                     cb.SetGState(gState)
                                     cb.SetColorFill(ColorTextoCSV)
@@ -843,7 +856,7 @@ Public Class clSellado
 
                             Dim cb As Pdf.PdfContentByte = content
                             If InformeUrbanistico <> TiposInformeUrbanistico.SIN_INFORME Then
-                                If Not i > pdfReaderIU.NumberOfPages Then
+                                If Not i > pdfReaderIU.NumberOfPages And PaginaInicial = 0 Then
                                     cb.SaveState()
                                     cb.SetGState(gState)
                                     cb.SetColorFill(ColorTextoCSV)
@@ -990,6 +1003,7 @@ Public Class clSellado
                     EtiquetaEstado.Refresh()
                     pdfReader.Close()
                     pdfReader.Dispose()
+                    If pdfReaderIU IsNot Nothing Then pdfReaderIU.Close()
 
                     ' File.Delete does not throw for an absent file, so this also runs when no
                     ' trimmed copy was written. Temporary files are deleted only after stamper and
@@ -1016,7 +1030,15 @@ Public Class clSellado
             End If
 
         Catch ex As Exception
-
+            ' On failure the output stream and the readers are closed, the unfinished output is
+            ' deleted, and a source moved aside is put back in its place.
+            If pdfReader IsNot Nothing Then pdfReader.Close()
+            If pdfReaderIU IsNot Nothing Then pdfReaderIU.Close()
+            If Salida IsNot Nothing Then
+                Salida.Close()
+                IO.File.Delete(FicheroSellado)
+            End If
+            If StrFicheroOriginal AndAlso IO.File.Exists(FicheroASellar) Then IO.File.Move(FicheroASellar, FicheroSellado)
             Throw New Exception(ex.Message + vbCrLf + ex.StackTrace, ex)
         End Try
     End Sub
@@ -1075,11 +1097,11 @@ Public Class clSellado
 
                     If Not IsNothing(kid) Then
 
-                        ' Encontrado takes each child search's result in turn, and the loop goes
-                        ' on after a match found inside Kids. The value returned therefore comes
-                        ' from the last Kids list searched, unless a direct match ended the loop.
-                        ' Pagina is ByRef and is only written on a match.
-                        Encontrado = BuscaPaginasNoSellables(kid, Pagina, NumeroASumar)
+                        ' The loop goes on after a match found inside Kids, and a later Kids list
+                        ' without a match keeps Encontrado True. Or always runs the child search,
+                        ' so later pages are still shifted. Pagina is ByRef and is only written
+                        ' on a match.
+                        Encontrado = BuscaPaginasNoSellables(kid, Pagina, NumeroASumar) Or Encontrado
 
                     End If
                 End If
@@ -1170,6 +1192,7 @@ Public Class clSellado
     'CodigoSeguroVerificacion Se usa para inscribir codigo seguro de verificacion en el documento
     Public Shared Sub SellaRegistro(FicheroASellar As Byte(), FicheroDestino As String, Sello As Byte(), Fecha As DateTime, NumeroRegistro As String, FechaRegistroOriginal As DateTime?, NumeroRegistroOriginal As String, MargenX As Integer, MargenY As Integer, Esquina As clSellado.Esquinas, Optional AvisoLegalPieFirma As String = "", Optional FechaPieFirma As String = "", Optional FirmantesPieFirma As String() = Nothing, Optional DireccionCOAS As String = "", Optional CodigoSeguroVerificacion As String = "")
 
+        Dim Salida As FileStream = Nothing
         Try
             NumeroRegistro = "Nº: " + NumeroRegistro
             ' FechaRegistroOriginal must have a value whenever NumeroRegistroOriginal is not
@@ -1179,7 +1202,8 @@ Public Class clSellado
             End If
             Dim pdfReader As New Pdf.PdfReader(FicheroASellar)
             Dim totalPaginas = pdfReader.NumberOfPages
-            Dim pdfStamper As New Pdf.PdfStamper(pdfReader, New FileStream(FicheroDestino, FileMode.Create))
+            Salida = New FileStream(FicheroDestino, FileMode.Create)
+            Dim pdfStamper As New Pdf.PdfStamper(pdfReader, Salida)
             Dim bf1 As BaseFont = BaseFont.CreateFont(Pdf.BaseFont.HELVETICA_BOLD, Pdf.BaseFont.CP1252, Pdf.BaseFont.NOT_EMBEDDED)
             Dim bf2 As BaseFont = BaseFont.CreateFont(Pdf.BaseFont.HELVETICA_OBLIQUE, Pdf.BaseFont.CP1252, Pdf.BaseFont.NOT_EMBEDDED)
             Dim bf3 As BaseFont = BaseFont.CreateFont(Pdf.BaseFont.HELVETICA, Pdf.BaseFont.CP1252, Pdf.BaseFont.NOT_EMBEDDED)
@@ -1424,6 +1448,8 @@ Public Class clSellado
 
 
         Catch ex As Exception
+            ' The reader holds only bytes, so closing the output stream frees the file.
+            If Salida IsNot Nothing Then Salida.Close()
             Throw New Exception(ex.Message + vbCrLf + ex.StackTrace, ex)
         End Try
     End Sub
@@ -1784,8 +1810,8 @@ Public Class clSellado
             Metadatos.Add("COMPULSA.IDCOMPULSA", NumeroCompulsa)
             Metadatos.Add("COMPULSA.COLEGIADO", Colegiado)
             Metadatos.Add("COMPULSA.USUARIO", Usuario)
-            Metadatos.Add("COMPULSA.FECHACOMPULSA", FechaCompulsa.ToString("yyyy-MM-dd hh:mm:ss"))
-            Metadatos.Add("COMPULSA.FECHALOCALEQUIPO", Now.ToString("yyyy-MM-dd hh:mm:ss"))
+            Metadatos.Add("COMPULSA.FECHACOMPULSA", FechaCompulsa.ToString("yyyy-MM-dd HH:mm:ss"))
+            Metadatos.Add("COMPULSA.FECHALOCALEQUIPO", Now.ToString("yyyy-MM-dd HH:mm:ss"))
             Dim ipHostEntry As IPHostEntry
             ipHostEntry = Dns.GetHostEntry(Dns.GetHostName)
             Dim nombrePC As String

@@ -62,7 +62,7 @@ Namespace ComponentAce.Compression.ZipForge
         End Sub
 
         Public Sub CloseArchive()
-            Archivo.Dispose()
+            If Archivo IsNot Nothing Then Archivo.Dispose()
             Archivo = Nothing
         End Sub
 

@@ -15,10 +15,11 @@ Public Class MarcadoresTests
         Assert.Equal(5, pagina)
         Assert.Equal("A:3 Fit,B:4 Fit[C:5 Fit],D:6 Fit", Paginas(m))
 
-        m = New List(Of INullValueDictionary(Of String, Object)) From {Comun.Marcador("E", "1 Fit", Comun.Marcador(" Solicitud visado urgente", "4 Fit"))}
+        ' Un hermano posterior con hijos sin marca no anula lo encontrado
+        m = New List(Of INullValueDictionary(Of String, Object)) From {Comun.Marcador("E", "1 Fit", Comun.Marcador(" Solicitud visado urgente", "4 Fit")), Comun.Marcador("F", "2 Fit", Comun.Marcador("G", "3 Fit"))}
         Assert.True(clSellado.BuscaPaginasNoSellables(m, pagina, 0))
         Assert.Equal(4, pagina)
-        Assert.Equal("E:1 Fit[]", Paginas(m))
+        Assert.Equal("E:1 Fit[],F:2 Fit[G:3 Fit]", Paginas(m))
 
         pagina = 0
         Assert.False(clSellado.BuscaPaginasNoSellables(m, pagina, 0))

@@ -17,7 +17,7 @@ Public Class VisadoTests
 
     Private Llamadas As Integer
 
-    ' Cada llamada escribe su propia salida: un error deja abierto el fichero que se escribia.
+    ' Cada llamada escribe su propia salida.
     Private Function Sellar(Entrada As String, ds As clSellado.DatosSellado) As String
         Llamadas += 1
         Return clSellado.SellarDocumento(Entrada, Ruta("salida" & Llamadas & Path.GetExtension(Entrada)), ds, Etiqueta, Barra, New ComponentAce.Compression.ZipForge.ZipForge, Carpeta)
@@ -47,7 +47,7 @@ Public Class VisadoTests
     Public Sub VisadoDeUnZipSellaSusPdfYSigueLaNumeracion()
         Using z = ZipFile.Open(Ruta("lote.zip"), ZipArchiveMode.Create)
             z.CreateEntryFromFile(CrearPdf("a.pdf", 2), "a.pdf")
-            z.CreateEntryFromFile(CrearPdf("b.pdf", 3), "b.pdf")
+            z.CreateEntryFromFile(CrearPdf("b.pdf", 4, "Anexos no sellables|4"), "b.pdf")
             z.CreateEntryFromFile(CrearPdf("notas.txt", 1), "notas.txt")
         End Using
         ' Lo que quede de otra vez en la carpeta del zip no se vuelve a sellar
@@ -60,9 +60,10 @@ Public Class VisadoTests
         ZipFile.ExtractToDirectory(Ruta("salida1.zip"), Ruta("fuera"))
         Assert.Equal({"a.pdf", "b.pdf"}, Directory.GetFiles(Ruta("fuera")).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f))
         Dim a = Textos(Ruta("fuera/a.pdf")), b = Textos(Ruta("fuera/b.pdf"))
-        Assert.Contains("(PAG 0002/", a(1))
-        Assert.Contains("(PAG 0003/", b(0))
-        Assert.Contains("(PAG 0005/", b(2))
+        Assert.Equal(3, b.Length)
+        Assert.Contains("(PAG 0002/0005)Tj", a(1))
+        Assert.Contains("(PAG 0003/0005)Tj", b(0))
+        Assert.Contains("(PAG 0005/0005)Tj", b(2))
         Assert.Contains("(Contenido b.pdf 1)Tj", b(0))
     End Sub
 
@@ -129,6 +130,11 @@ Public Class VisadoTests
         Assert.StartsWith("Marcador de páginas no sellables incorrecto", ErrorDe(CrearPdf("marca.pdf", 2, "Documentos no sellables|1"), Datos("1")))
         Assert.StartsWith("sello_7 No encontrado.", ErrorDe(CrearPdf("uno.pdf", 1), Datos("7")))
         Tamaño = New Rectangle(200, 200)
-        Assert.StartsWith("El tamaño de la página 1 es demasiado pequeño", ErrorDe(CrearPdf("chico.pdf", 1), Datos("1")))
+        Dim chico = CrearPdf("chico.pdf", 1), original = File.ReadAllBytes(chico)
+        Assert.StartsWith("El tamaño de la página 1 es demasiado pequeño", ErrorDe(chico, Datos("1")))
+        Assert.False(File.Exists(Ruta("salida" & Llamadas & ".pdf")))
+        ' Con la misma ruta de entrada y salida, el original vuelve a su sitio
+        Assert.ThrowsAny(Of Exception)(Sub() clSellado.SellarDocumento(chico, chico, Datos("1"), Etiqueta, Barra, Nothing, Carpeta))
+        Assert.Equal(original, File.ReadAllBytes(chico))
     End Sub
 End Class
