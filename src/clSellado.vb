@@ -333,15 +333,15 @@ Public Class clSellado
         ' Stamps every page into FicheroSellado. Optional report pages go in front, pages from the
         ' "no sellables" marker onward are dropped, and with an original record number the leading
         ' pages of the earlier copy are skipped first.
-        Dim pdfReader As Pdf.PdfReader = Nothing, pdfReaderIU As Pdf.PdfReader = Nothing, Salida As FileStream = Nothing, StrFicheroOriginal As Boolean
+        Dim pdfReader As Pdf.PdfReader = Nothing, pdfReaderIU As Pdf.PdfReader = Nothing, Salida As FileStream = Nothing, MismoFichero As Boolean
         Try
             Dim TotalPaginasFicherosCompulsados As Integer
 
             'Si el fichero a sellar es el mismo que el sellado, renombramos el fichero a sellar para poder trabajar con el
             EtiquetaEstado.Text = "Buscando páginas no sellables..."
             EtiquetaEstado.Refresh()
-            StrFicheroOriginal = (FicheroASellar = FicheroSellado)
-            If StrFicheroOriginal Then
+            MismoFichero = (FicheroASellar = FicheroSellado)
+            If MismoFichero Then
                 ' Source and destination share a path here. The source is moved aside because the
                 ' stamper below opens FicheroSellado with FileMode.Create. The moved copy is
                 ' deleted once stamping ends.
@@ -566,8 +566,8 @@ Public Class clSellado
                     Dim fecha As String = ds.FechaVisado.Day.ToString.PadLeft(2, "0") + " " + ds.FechaVisado.ToLongDateString.Split(" ")(3) + " " + ds.FechaVisado.Year.ToString
                     fecha = fecha.ToUpper
 
-                    Dim fechaoriginal As String = ""
-                    Dim TextoDelTieempo As String = ""
+                    Dim fechavisado As String = ""
+                    Dim TextoFechaOriginal As String = ""
                     Dim ColorTextoCSV = BaseColor.BLACK
                     Dim ColorTextoSello As BaseColor
                     ' The colour depends on the integer part of TipoSello: "1.1" gives 1 and blue,
@@ -581,22 +581,22 @@ Public Class clSellado
                             ColorTextoSello = New iTextSharp.text.BaseColor(0, 129, 38)
                     End Select
 
-                    Dim Excelente As Byte()
+                    Dim ImagenSello As Byte()
                     If ds.NumeroExpedienteDocumentoOriginal.ToString <> "" Then
-                        fechaoriginal = fecha
+                        fechavisado = fecha
                         ' The resource name is "sello_" plus TipoSello with dots turned into
                         ' underscores, plus a trailing "C" when an original record number is
                         ' present. "1.1" gives "sello_1_1" or "sello_1_1C". A missing resource
                         ' stops the run.
-                        Excelente = My.Resources.ResourceManager.GetObject("sello_" + ds.TipoSello.Replace(".", "_") + "C")
-                        If Excelente Is Nothing Then
+                        ImagenSello = My.Resources.ResourceManager.GetObject("sello_" + ds.TipoSello.Replace(".", "_") + "C")
+                        If ImagenSello Is Nothing Then
                             Throw New Exception("sello_" + ds.TipoSello.Replace(".", "_") + "C" + " No encontrado. " + ds.TipoSello)
                         End If
                         ' From here on, fecha carries the date of FechaVisadoOriginal and
-                        ' fechaoriginal the date of FechaVisado.
-                        TextoDelTieempo = ds.FechaVisadoOriginal.Day.ToString.PadLeft(2, "0") + " " + ds.FechaVisadoOriginal.ToLongDateString.Split(" ")(3) + " " + ds.FechaVisadoOriginal.Year.ToString
-                        TextoDelTieempo = TextoDelTieempo.ToUpper
-                        fecha = TextoDelTieempo
+                        ' fechavisado the date of FechaVisado.
+                        TextoFechaOriginal = ds.FechaVisadoOriginal.Day.ToString.PadLeft(2, "0") + " " + ds.FechaVisadoOriginal.ToLongDateString.Split(" ")(3) + " " + ds.FechaVisadoOriginal.Year.ToString
+                        TextoFechaOriginal = TextoFechaOriginal.ToUpper
+                        fecha = TextoFechaOriginal
                         ' ds is a Structure passed ByVal, so these assignments change only this
                         ' call's copy. The caller's DatosSellado keeps its values.
                         ds.NumeroExpedienteDocumento = ds.NumeroExpedienteDocumentoOriginal
@@ -606,13 +606,13 @@ Public Class clSellado
                         Dim NumeroSello As String = ds.NumeroExpedienteDocumentoOriginal.Split("-")(0) + " " + ds.NumeroExpedienteDocumentoOriginal.Split(" ")(1)
                         ds.NumeroExpedienteSello = NumeroSello
                     Else
-                        Excelente = My.Resources.ResourceManager.GetObject("sello_" + ds.TipoSello.Replace(".", "_"))
-                        If Excelente Is Nothing Then
+                        ImagenSello = My.Resources.ResourceManager.GetObject("sello_" + ds.TipoSello.Replace(".", "_"))
+                        If ImagenSello Is Nothing Then
                             Throw New Exception("sello_" + ds.TipoSello.Replace(".", "_") + " No encontrado.")
                         End If
                     End If
 
-                    Dim sello As iTextSharp.text.Image = iTextSharp.text.Image.GetInstance(Excelente)
+                    Dim sello As iTextSharp.text.Image = iTextSharp.text.Image.GetInstance(ImagenSello)
 
                     Dim MargenSinPieNotaNydefecha As Single = 17.5
                     Dim MargenZona_V_UN_DIGITAL As Single = 8
@@ -911,7 +911,7 @@ Public Class clSellado
                             cb.RestoreState()
 
 
-                            If TextoDelTieempo <> "" Then 'imprimimos la fecha del documento original
+                            If TextoFechaOriginal <> "" Then 'imprimimos la fecha del documento original
                                 cb.SaveState()
                                 cb.SetGState(gState)
                                 cb.SetColorFill(ColorTextoSello)
@@ -920,16 +920,16 @@ Public Class clSellado
                                 Dim Sumabajar As Integer
                                 If ds.TipoSello = "1" Or ds.TipoSello = "1.1" Or ds.TipoSello = "2" Or ds.TipoSello = "3" Or ds.TipoSello = "4" Then Sumabajar = 100
                                 If i = 1 Then
-                                    UsoMargen2 = cb.GetEffectiveStringWidth(TextoDelTieempo, True)
+                                    UsoMargen2 = cb.GetEffectiveStringWidth(TextoFechaOriginal, True)
                                     EspacioMargen2 = cb.GetEffectiveStringWidth(" ", True)
                                 End If
                                 cb.SetWordSpacing((margen - (UsoMargen2 - EspacioMargen2 * 2)) / 2)
-                                cb.ShowTextAligned(0, TextoDelTieempo, 61 + x + MargenZona_V_UN_DIGITAL * If(ds.TipoSello = "4" Or ds.TipoSello = "3.2", -1, 0), 328 + y - Sumabajar, 90)
+                                cb.ShowTextAligned(0, TextoFechaOriginal, 61 + x + MargenZona_V_UN_DIGITAL * If(ds.TipoSello = "4" Or ds.TipoSello = "3.2", -1, 0), 328 + y - Sumabajar, 90)
                                 cb.EndText()
                                 cb.RestoreState()
                             End If
 
-                            If fechaoriginal <> "" Then
+                            If fechavisado <> "" Then
                                 cb.SaveState()
                                 cb.SetGState(gState)
                                 cb.SetColorFill(ColorTextoSello)
@@ -939,18 +939,18 @@ Public Class clSellado
                                 If ds.TipoSello = "1" Or ds.TipoSello = "1.1" Or ds.TipoSello = "2" Or ds.TipoSello = "3" Or ds.TipoSello = "4" Then Sumabajar = 100
 
                                 If i = 1 Then
-                                    UsoMargen2 = cb.GetEffectiveStringWidth(fechaoriginal, True)
+                                    UsoMargen2 = cb.GetEffectiveStringWidth(fechavisado, True)
                                     EspacioMargen2 = cb.GetEffectiveStringWidth(" ", True)
                                 End If
                                 cb.SetWordSpacing((margen - (UsoMargen2 - EspacioMargen2 * 2)) / 2)
-                                cb.ShowTextAligned(0, fechaoriginal, 15 + x + MargenZona_V_UN_DIGITAL * If(ds.TipoSello = "4" Or ds.TipoSello = "3.2", -1, 0), 328 + y - Sumabajar, 90)
+                                cb.ShowTextAligned(0, fechavisado, 15 + x + MargenZona_V_UN_DIGITAL * If(ds.TipoSello = "4" Or ds.TipoSello = "3.2", -1, 0), 328 + y - Sumabajar, 90)
                                 cb.EndText()
                                 cb.RestoreState()
                             End If
 
                             ' Type "1.1" never prints the original number.
                             ' NumeroExpedienteDocumentoOriginal needs a space here as well.
-                            If TextoDelTieempo <> "" And Not ds.TipoSello = "1.1" Then
+                            If TextoFechaOriginal <> "" And Not ds.TipoSello = "1.1" Then
                                 Dim NumeroSelloOriginal As String = "Nº " + ds.NumeroExpedienteDocumentoOriginal.Split("-")(0) + " " + ds.NumeroExpedienteDocumentoOriginal.Split(" ")(1)
                                 cb.SaveState()
                                 cb.SetGState(gState)
@@ -1009,7 +1009,7 @@ Public Class clSellado
                     ' trimmed copy was written. Temporary files are deleted only after stamper and
                     ' reader are closed, since the reader may have been opened on one of them.
                     IO.File.Delete(FicheroSellado + ".tmp.pdf")
-                    If StrFicheroOriginal Then
+                    If MismoFichero Then
                         IO.File.Delete(FicheroASellar)
                     End If
                     Try
@@ -1023,7 +1023,7 @@ Public Class clSellado
                 'Si es un sello de tipo comunicacion informal no se sella, simplemente se copia
                 IO.File.Copy(FicheroASellar, FicheroSellado, True)
 
-                If StrFicheroOriginal Then
+                If MismoFichero Then
                     IO.File.Delete(FicheroASellar)
                 End If
 
@@ -1038,7 +1038,7 @@ Public Class clSellado
                 Salida.Close()
                 IO.File.Delete(FicheroSellado)
             End If
-            If StrFicheroOriginal AndAlso IO.File.Exists(FicheroASellar) Then IO.File.Move(FicheroASellar, FicheroSellado)
+            If MismoFichero AndAlso IO.File.Exists(FicheroASellar) Then IO.File.Move(FicheroASellar, FicheroSellado)
             Throw New Exception(ex.Message + vbCrLf + ex.StackTrace, ex)
         End Try
     End Sub
@@ -1312,7 +1312,7 @@ Public Class clSellado
                     cb.ShowTextAligned(0, FechaPieFirma, (ancho - ancho_texto2) / 2, 60, 0)
                     cb.EndText()
                     cb.RestoreState()
-                    Dim numerosigm As Integer = 0
+                    Dim numerofirmante As Integer = 0
 
                     cb.SaveState()
                     cb.SetGState(gState)
@@ -1325,22 +1325,22 @@ Public Class clSellado
 
                     cb.EndText()
                     cb.RestoreState()
-                    For Each mirma As String In FirmantesPieFirma
-                        numerosigm += 1
+                    For Each Firmante As String In FirmantesPieFirma
+                        numerofirmante += 1
                         cb.SaveState()
                         cb.SetGState(gState)
                         cb.SetColorFill(ColorPie)
                         cb.BeginText()
                         cb.SetFontAndSize(bf3, 7)
-                        Dim Nombre As String = mirma.Split("|")(0)
-                        Dim Cargo As String = mirma.Split("|")(1)
-                        Dim idcertid As String = mirma.Split("|")(2)
+                        Dim Nombre As String = Firmante.Split("|")(0)
+                        Dim Cargo As String = Firmante.Split("|")(1)
+                        Dim idcertid As String = Firmante.Split("|")(2)
 
                         ' Each signer row sits 10 points below the previous one, starting under
                         ' the header at 50. The first three signers sit at 40, 30 and 20.
-                        cb.ShowTextAligned(0, Cargo, origenX + 5, 50 - 10 * numerosigm, 0)
-                        cb.ShowTextAligned(0, Nombre, origenX + 110, 50 - 10 * numerosigm, 0)
-                        cb.ShowTextAligned(0, idcertid, origenX + 330, 50 - 10 * numerosigm, 0)
+                        cb.ShowTextAligned(0, Cargo, origenX + 5, 50 - 10 * numerofirmante, 0)
+                        cb.ShowTextAligned(0, Nombre, origenX + 110, 50 - 10 * numerofirmante, 0)
+                        cb.ShowTextAligned(0, idcertid, origenX + 330, 50 - 10 * numerofirmante, 0)
                         cb.EndText()
                         cb.RestoreState()
                     Next
@@ -1350,8 +1350,8 @@ Public Class clSellado
                     cb.SetColorFill(ColorPie)
                     cb.BeginText()
                     cb.SetFontAndSize(bf2, 7)
-                    Dim ancho_dirccoas As Single = cb.GetEffectiveStringWidth(DireccionCOAS, True)
-                    cb.ShowTextAligned(0, DireccionCOAS, (ancho - ancho_dirccoas) / 2, 6, 0)
+                    Dim ancho_direccioncoas As Single = cb.GetEffectiveStringWidth(DireccionCOAS, True)
+                    cb.ShowTextAligned(0, DireccionCOAS, (ancho - ancho_direccioncoas) / 2, 6, 0)
                     cb.EndText()
                     cb.RestoreState()
                 End If
@@ -1593,8 +1593,8 @@ Public Class clSellado
                 cb.SetColorFill(ColorTexto)
                 cb.BeginText()
                 cb.SetFontAndSize(bf2, 7)
-                Dim ancho_dirccoas As Single = cb.GetEffectiveStringWidth(DireccionCoas, True)
-                cb.ShowTextAligned(0, DireccionCoas, (ancho - ancho_dirccoas) / 2, 6, 0)
+                Dim ancho_direccioncoas As Single = cb.GetEffectiveStringWidth(DireccionCoas, True)
+                cb.ShowTextAligned(0, DireccionCoas, (ancho - ancho_direccioncoas) / 2, 6, 0)
                 cb.EndText()
                 cb.RestoreState()
                 cb = Nothing
@@ -1764,7 +1764,7 @@ Public Class clSellado
                 cb.EndText()
                 cb.RestoreState()
                 ' There is a single signer row, at y 40.
-                Dim numerosigm As Integer = 1
+                Dim numerofirmante As Integer = 1
 
                 cb.SaveState()
                 cb.SetGState(gState)
@@ -1783,9 +1783,9 @@ Public Class clSellado
                 cb.SetColorFill(ColorPie)
                 cb.BeginText()
                 cb.SetFontAndSize(bf3, 7)
-                cb.ShowTextAligned(0, Cargo, origenX + 5, 50 - 10 * numerosigm, 0)
-                cb.ShowTextAligned(0, FirmadoPor, origenX + 110, 50 - 10 * numerosigm, 0)
-                cb.ShowTextAligned(0, idCertificado, origenX + 330, 50 - 10 * numerosigm, 0)
+                cb.ShowTextAligned(0, Cargo, origenX + 5, 50 - 10 * numerofirmante, 0)
+                cb.ShowTextAligned(0, FirmadoPor, origenX + 110, 50 - 10 * numerofirmante, 0)
+                cb.ShowTextAligned(0, idCertificado, origenX + 330, 50 - 10 * numerofirmante, 0)
                 cb.EndText()
                 cb.RestoreState()
 
@@ -1794,8 +1794,8 @@ Public Class clSellado
                 cb.SetColorFill(ColorPie)
                 cb.BeginText()
                 cb.SetFontAndSize(bf2, 7)
-                Dim ancho_dirccoas As Single = cb.GetEffectiveStringWidth(Direccioncoas, True)
-                cb.ShowTextAligned(0, Direccioncoas, (ancho - ancho_dirccoas) / 2, 6, 0)
+                Dim ancho_direccioncoas As Single = cb.GetEffectiveStringWidth(Direccioncoas, True)
+                cb.ShowTextAligned(0, Direccioncoas, (ancho - ancho_direccioncoas) / 2, 6, 0)
                 cb.EndText()
                 cb.RestoreState()
 
@@ -1814,21 +1814,21 @@ Public Class clSellado
             Metadatos.Add("COMPULSA.FECHALOCALEQUIPO", Now.ToString("yyyy-MM-dd HH:mm:ss"))
             Dim ipHostEntry As IPHostEntry
             ipHostEntry = Dns.GetHostEntry(Dns.GetHostName)
-            Dim nombrePC As String
-            Dim ipaddres As String
+            Dim sistemaOperativo As String
+            Dim direccionIP As String
 
-            nombrePC = My.Computer.Info.OSFullName
+            sistemaOperativo = My.Computer.Info.OSFullName
 
 
             ' When the checked text appears in the OS name past its first character, the second
             ' entry of AddressList is taken, which needs at least two addresses. Otherwise the
             ' first entry is taken.
-            If nombrePC.IndexOf("Vista") > 0 Then
-                ipaddres = ipHostEntry.AddressList(1).ToString
+            If sistemaOperativo.IndexOf("Vista") > 0 Then
+                direccionIP = ipHostEntry.AddressList(1).ToString
             Else
-                ipaddres = ipHostEntry.AddressList(0).ToString
+                direccionIP = ipHostEntry.AddressList(0).ToString
             End If
-            Metadatos.Add("COMPULSA.IP", ipaddres)
+            Metadatos.Add("COMPULSA.IP", direccionIP)
             Metadatos.Add("COMPULSA.NOMBREEQUIPO", My.Computer.Name)
 
 
