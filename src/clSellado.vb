@@ -640,7 +640,7 @@ Public Class clSellado
                         Dim tamaño As Rectangle = pdfReader.GetPageSizeWithRotation(i)
                         Dim size_normal As Rectangle = pdfReader.GetPageSize(i)
                         Dim tamaño_visible As Rectangle = pdfReader.GetCropBox(i)
-                        Dim content As Pdf.PdfContentByte = pdfStamper.GetOverContent(i)
+                        Dim cb As Pdf.PdfContentByte = pdfStamper.GetOverContent(i)
 
                         Dim alto As Single
                         Dim ancho As Single
@@ -723,10 +723,9 @@ Public Class clSellado
                             ' 90-degree text drawn beside it.
                             sello.Rotation = 1.5707964F
 
-                            content.SetGState(gState)
-                            content.AddImage(sello)
+                            cb.SetGState(gState)
+                            cb.AddImage(sello)
 
-                            Dim cb As Pdf.PdfContentByte = content
                             If InformeUrbanistico <> TiposInformeUrbanistico.SIN_INFORME Then
                                 ' The verification line goes on pages 1 up to the report's page
                                 ' count, only where the report pages are copied in front
@@ -834,8 +833,6 @@ Public Class clSellado
                             cb.ShowTextAligned(0, Textopie, 7 + x + MargenZona_V, 350 + y, 0)
                             cb.EndText()
                             cb.RestoreState()
-
-                            cb = Nothing
                         Else
 
 
@@ -850,11 +847,10 @@ Public Class clSellado
                             sello.Rotation = 1.5707964F
 
                             If Val(ds.TipoSello) = 0 Then
-                                content.SetGState(gState)
+                                cb.SetGState(gState)
                             End If
-                            content.AddImage(sello)
+                            cb.AddImage(sello)
 
-                            Dim cb As Pdf.PdfContentByte = content
                             If InformeUrbanistico <> TiposInformeUrbanistico.SIN_INFORME Then
                                 If Not i > pdfReaderIU.NumberOfPages And PaginaInicial = 0 Then
                                     cb.SaveState()
@@ -984,8 +980,6 @@ Public Class clSellado
                             cb.ShowTextAligned(0, Textopie, 20 + x + MargenZona_V_UN_DIGITAL * If(ds.TipoSello = "4" Or ds.TipoSello = "3.2", -1, 0), 185 + y, 0)
                             cb.EndText()
                             cb.RestoreState()
-
-                            cb = Nothing
                         End If
                     Next
 
@@ -1226,7 +1220,7 @@ Public Class clSellado
                 Dim tamaño As Rectangle = pdfReader.GetPageSizeWithRotation(i)
                 Dim size_normal As Rectangle = pdfReader.GetPageSize(i)
                 Dim tamaño_visible As Rectangle = pdfReader.GetCropBox(i)
-                Dim content As Pdf.PdfContentByte = pdfStamper.GetOverContent(i)
+                Dim cb As Pdf.PdfContentByte = pdfStamper.GetOverContent(i)
 
                 Dim alto As Single
                 Dim ancho As Single
@@ -1281,8 +1275,7 @@ Public Class clSellado
                 imgSello.ScalePercent(25)
                 imgSello.SetAbsolutePosition(x, y)
 
-                content.AddImage(imgSello)
-                Dim cb As Pdf.PdfContentByte = content
+                cb.AddImage(imgSello)
 
                 'COD PIE
                 Dim origenX As Double = (ancho - imgPie.Width * 0.75) / 2
@@ -1292,7 +1285,7 @@ Public Class clSellado
                     imgPie.ScalePercent(75)
                     imgPie.SetAbsolutePosition(origenX, 15)
 
-                    content.AddImage(imgPie)
+                    cb.AddImage(imgPie)
                     cb.SaveState()
                     cb.SetGState(gState)
                     cb.SetColorFill(ColorPie)
@@ -1432,8 +1425,6 @@ Public Class clSellado
                     cb.EndText()
                     cb.RestoreState()
                 End If
-
-                cb = Nothing
             Next
             'Datos meta datos del PDF
             Dim Metadatos As New NullValueDictionary(Of String, String)
@@ -1478,7 +1469,7 @@ Public Class clSellado
                 Dim tamaño As Rectangle = pdfReader.GetPageSizeWithRotation(i)
                 Dim size_normal As Rectangle = pdfReader.GetPageSize(i)
                 Dim tamaño_visible As Rectangle = pdfReader.GetCropBox(i)
-                Dim content As Pdf.PdfContentByte = pdfStamper.GetOverContent(i)
+                Dim cb As Pdf.PdfContentByte = pdfStamper.GetOverContent(i)
 
                 Dim alto As Single
                 Dim ancho As Single
@@ -1493,14 +1484,12 @@ Public Class clSellado
                         alto = tamaño_visible.Width
                 End Select
 
-                Dim cb As Pdf.PdfContentByte = content
-
                 'COD PIE
 
                 Dim origenX As Double = (ancho - imgPie.Width * 0.65) / 2
                 imgPie.ScalePercent(65)
                 imgPie.SetAbsolutePosition(origenX, 15)
-                content.AddImage(imgPie)
+                cb.AddImage(imgPie)
                 'Datos
                 cb.SaveState()
                 cb.SetGState(gState)
@@ -1597,7 +1586,6 @@ Public Class clSellado
                 cb.ShowTextAligned(0, DireccionCoas, (ancho - ancho_direccioncoas) / 2, 6, 0)
                 cb.EndText()
                 cb.RestoreState()
-                cb = Nothing
             Next
             'Datos meta datos del PDF
             Dim Metadatos As New NullValueDictionary(Of String, String)
@@ -1648,7 +1636,7 @@ Public Class clSellado
 
                 Dim size_normal As Rectangle = pdfReader.GetPageSize(i)
                 Dim tamaño_visible As Rectangle = pdfReader.GetCropBox(i)
-                Dim content As Pdf.PdfContentByte = pdfStamper.GetOverContent(i)
+                Dim cb As Pdf.PdfContentByte = pdfStamper.GetOverContent(i)
 
                 Dim rotacion As Integer = pdfReader.GetPageRotation(i) Mod 360
                 Dim alto As Single
@@ -1712,8 +1700,7 @@ Public Class clSellado
                 imgSello.ScalePercent(25)
                 imgSello.SetAbsolutePosition(xCoor, yCoor)
 
-                content.AddImage(imgSello)
-                Dim cb As Pdf.PdfContentByte = content
+                cb.AddImage(imgSello)
 
                 cb.SaveState()
                 cb.SetGState(gState)
@@ -1741,7 +1728,7 @@ Public Class clSellado
                 imgPie.ScalePercent(75)
                 imgPie.SetAbsolutePosition(origenX, 15)
 
-                content.AddImage(imgPie)
+                cb.AddImage(imgPie)
                 cb.SaveState()
                 cb.SetGState(gState)
                 cb.SetColorFill(ColorPie)
@@ -1798,8 +1785,6 @@ Public Class clSellado
                 cb.ShowTextAligned(0, Direccioncoas, (ancho - ancho_direccioncoas) / 2, 6, 0)
                 cb.EndText()
                 cb.RestoreState()
-
-                cb = Nothing
             Next
 
             'Datos meta datos del PDF
