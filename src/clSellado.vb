@@ -637,7 +637,6 @@ Public Class clSellado
                         EtiquetaEstado.Text = "Sellando página " & i & " de " & TotalPaginasIUyD
                         EtiquetaEstado.Refresh()
 
-                        Dim tamaño As Rectangle = pdfReader.GetPageSizeWithRotation(i)
                         Dim size_normal As Rectangle = pdfReader.GetPageSize(i)
                         Dim tamaño_visible As Rectangle = pdfReader.GetCropBox(i)
                         Dim cb As Pdf.PdfContentByte = pdfStamper.GetOverContent(i)
@@ -1072,7 +1071,7 @@ Public Class clSellado
                 If Titulo.ToLower.Trim.EndsWith("no sellables") Or Titulo.ToLower.Trim = "solicitud visado urgente" Then
 
                     Encontrado = True
-                    Pagina = Val(Pg.ToString.Split(" ")(0))
+                    Pagina = Val(Pg.Split(" ")(0))
                     ' RemoveAt inside For Each is followed at once by Exit For. A List enumerator
                     ' throws on its next step after the list changes, so the exit must stay right
                     ' after the removal. Because of the exit, entries after the marker at this
@@ -1126,24 +1125,7 @@ Public Class clSellado
     ''' </summary>
     Public Shared Sub AumentaPaginasBookmark(ByRef Bookmark As IList(Of INullValueDictionary(Of String, Object)), ByVal NumeroASumar As Integer)
 
-        Dim i As Integer = 0
-
         For Each dic In Bookmark
-
-            Dim Titulo As String
-            Dim Pg As String
-
-            Try
-                Titulo = dic("Title")
-            Catch ex As Exception
-                Titulo = ""
-            End Try
-
-            Try
-                Pg = dic("Page")
-            Catch ex As Exception
-                Pg = ""
-            End Try
 
             Dim kid As IList(Of INullValueDictionary(Of String, Object))
 
@@ -1166,7 +1148,6 @@ Public Class clSellado
 
                 End Try
             End If
-            i = i + 1
         Next
 
     End Sub
@@ -1217,7 +1198,6 @@ Public Class clSellado
             Dim AnchoImagen As Single = imgSello.Width / 4
             For i = 1 To totalPaginas
 
-                Dim tamaño As Rectangle = pdfReader.GetPageSizeWithRotation(i)
                 Dim size_normal As Rectangle = pdfReader.GetPageSize(i)
                 Dim tamaño_visible As Rectangle = pdfReader.GetCropBox(i)
                 Dim cb As Pdf.PdfContentByte = pdfStamper.GetOverContent(i)
@@ -1466,7 +1446,6 @@ Public Class clSellado
             For i = 1 To totalPaginas
 
 
-                Dim tamaño As Rectangle = pdfReader.GetPageSizeWithRotation(i)
                 Dim size_normal As Rectangle = pdfReader.GetPageSize(i)
                 Dim tamaño_visible As Rectangle = pdfReader.GetCropBox(i)
                 Dim cb As Pdf.PdfContentByte = pdfStamper.GetOverContent(i)
